@@ -29,7 +29,7 @@ Namespace VisaComLib
   End Class
 
   Friend Module Bus
-    Friend ReadOnly Instruments As New List(Of Instrument)
+    Friend ReadOnly Instruments As New List(Of Instrument) From {New FrequencyCounter()}
   End Module
 
   Friend Class MessageSession

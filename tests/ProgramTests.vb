@@ -1,8 +1,10 @@
 ' Runs the built program as a child process under the test's X display and clicks it with xdotool.
 Public Class ProgramTests
 
-  Private Shared Function Start() As Process
-    Return Process.Start("mono", """" & GetType(VISAExample).Assembly.Location & """")
+  Private Shared Function Start(Optional ByVal counterAddress As String = "GPIB0::3") As Process
+    Dim info As New ProcessStartInfo("mono", """" & GetType(VISAExample).Assembly.Location & """") With {.UseShellExecute = False}
+    info.EnvironmentVariables("VISA_COUNTER_ADDRESS") = counterAddress
+    Return Process.Start(info)
   End Function
 
   ''' <summary>Waits for the program's visible window named <paramref name="name"/> (a button is one) and clicks it.</summary>
@@ -30,7 +32,7 @@ Public Class ProgramTests
 
   <Fact>
   Public Sub GetStatisticsWithNoInstrumentShowsTheErrorAndEnds()
-    Using app = Start()
+    Using app = Start(counterAddress:="GPIB0::5")
       Click(app, "Get Statistics")
       Click(app, "OK")
       AssertEnds(app)
