@@ -40,6 +40,7 @@ Public Class VISAExample
       addr = UCase(ioType.Text)
 
 
+      connected = False
       Counter.IO = io_mgr.Open(addr)
       ' This is set only after Open succeeds, so the Catch closes only a session that was opened.
       connected = True
@@ -192,6 +193,7 @@ Public Class VISAExample
     Dim num As Integer
     Dim errStr As String
     Dim errors As Integer
+    Dim errMsg As String
     Try
       With Counter
         .WriteString("SYSTem:ERRor?")               'error queue (SYST:ERR?)
@@ -202,10 +204,10 @@ Public Class VISAExample
       errors = 0                                        'no errors present
       While num <> 0
         errors = 1                                      'errors exist so set errors trap
-        msg = "Error in: " & msg & vbLf
-        msg = msg & "Error Number: " & Str(num) & vbLf
-        msg = msg & "Error Message: " & errStr
-        MsgBox(msg)
+        errMsg = "Error in: " & msg & vbLf
+        errMsg = errMsg & "Error Number: " & Str(num) & vbLf
+        errMsg = errMsg & "Error Message: " & errStr
+        MsgBox(errMsg)
         With Counter
           .WriteString("SYSTem:ERRor?")
           errStr = .ReadString()
