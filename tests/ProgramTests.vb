@@ -1,9 +1,8 @@
 ' Runs the built program as a child process under the test's X display and clicks it with xdotool.
 Public Class ProgramTests
 
-  Private Shared Function Start(Optional ByVal counterAddress As String = "GPIB0::3", Optional ByVal counterIdn As String = "") As Process
+  Private Shared Function Start(Optional ByVal counterIdn As String = "") As Process
     Dim info As New ProcessStartInfo("mono", """" & GetType(VISAExample).Assembly.Location & """") With {.UseShellExecute = False, .RedirectStandardOutput = True}
-    info.EnvironmentVariables("VISA_COUNTER_ADDRESS") = counterAddress
     info.EnvironmentVariables("VISA_COUNTER_IDN") = counterIdn
     Return Process.Start(info)
   End Function
