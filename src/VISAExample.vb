@@ -31,7 +31,7 @@ Public Class VISAExample
   Private Sub RunProgram()
     Dim TimeOutValue As Integer
     Dim StartTime As Long
-    Dim ElapsedTime As Long
+    Dim Deadline As Long
     Try
 
       io_mgr = New SRMClsClass
@@ -107,7 +107,7 @@ Public Class VISAExample
         StartTime = Environment.TickCount
         ' The deadline is in TickCount milliseconds. A start of 1,000,000 gives 1,000,000 + 80 *
         ' 1000 = 1,080,000.
-        ElapsedTime = StartTime + TimeOutValue * 1000
+        Deadline = StartTime + TimeOutValue * 1000
 
         ' Seeding "0" makes the loop query the status at least once.
         ReturnedData = "0"
@@ -121,7 +121,7 @@ Public Class VISAExample
 
           ' StartTime is reused here to hold the current time.
           StartTime = Environment.TickCount
-          If StartTime > ElapsedTime Then             'if timed out, close communications
+          If StartTime > Deadline Then                'if timed out, close communications
             MsgBox("Measurement Timed Out")
             Counter.IO.Clear()
             Counter.WriteString("*CLS")      'clear status (*CLS)
